@@ -212,12 +212,12 @@ Module Module1
             Return False
         End If
 
-        If MONTOCs(0).length = MONFiles(0).data.Length - 1 Then
+        If MONTOCs(0).length = MONFiles(0).data.Length Then
         Else
             LogIt("ERROR: XEEN.MON length is unexpected (not 5400) -- customized XEEN.MON?")
             f = True
         End If
-        If MONTOCs(1).length = MONFiles(2).data.Length - 1 Then
+        If MONTOCs(1).length = MONFiles(2).data.Length Then
         Else
             LogIt("ERROR: DARK.MON length is unexpected (not 5700) -- customized DARK.MON?")
             f = True
@@ -272,7 +272,7 @@ Module Module1
 
         Try
             Dim tmpLen As Integer = Convert.ToInt32(st.Length)
-            ReDim data(tmpLen)
+            ReDim data(tmpLen - 1)
 
             st.Read(data, 0, tmpLen)
             st.Close()
