@@ -33,14 +33,14 @@ Public Class XeenUtilities
         'Return array
         ReDim toc(filecount - 1)
 
-        For i As Integer = 0 To ba.Length - 1
-            ba(i) = _data(i + 2)
-        Next
-
-        'Decrypt it!
-        DecryptTOC(ba)
-
         Try
+            For i As Integer = 0 To ba.Length - 1
+                ba(i) = _data(i + 2)
+            Next
+
+            'Decrypt it!
+            DecryptTOC(ba)
+
             'Move the data around
             Do While j < toc.Length
                 toc(j).id = ToUInt16(ba, 8 * j)
