@@ -29,8 +29,7 @@ Public Class ProgramTests
         Tmux("send-keys", "Enter")
         Finish(WaitFor("Complete!"))
 
-        Dim expected = Patched(before, "half")
-        Assert.Equal(expected, IO.File.ReadAllBytes(ccFile))
+        Assert.Equal(Patched(before, "half"), IO.File.ReadAllBytes(ccFile))
     End Sub
 
     <Fact>
