@@ -226,6 +226,10 @@ Module Module1
             ErrorBox("Confused by file lengths -- correct DARK.CC file?")
             Return False
         End If
+        If MONTOCs(0).offset + MONTOCs(0).length > CCData.Length Or MONTOCs(1).offset + MONTOCs(1).length > CCData.Length Then
+            ErrorBox("The .MON entries run past the end of the file -- corrupted file missing data?")
+            Return False
+        End If
 
         Return True
     End Function

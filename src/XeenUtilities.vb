@@ -29,7 +29,7 @@ Public Class XeenUtilities
         End If
 
         'Array to hold the encrypted TOC
-        ReDim ba(filecount * 8)
+        ReDim ba(filecount * 8 - 1)
         'Return array
         ReDim toc(filecount - 1)
 

@@ -66,10 +66,13 @@ Public Class ProgramTests
     <InlineData("zero", "The first two bytes of the file convert to 0")>
     <InlineData("nomon", "XEEN.MON 0xC5D8 [50648] not found in table of contents")>
     <InlineData("length", "XEEN.MON length is unexpected")>
+    <InlineData("cut", "The .MON entries run past the end of the file")>
     Public Sub WrongInputEndsInTheProgramsOwnMessage(ByVal wrong As String, ByVal message As String)
         If wrong = "text" Then IO.File.WriteAllText(ccFile, "This is not an archive." & vbLf)
         If wrong = "zero" Then IO.File.WriteAllBytes(ccFile, {0, 0, 1, 2, 3, 4, 5, 6, 7, 8, 9})
-        If wrong = "nomon" Or wrong = "length" Then Archive.Write(folder, wrong)
+        If wrong = "nomon" Or wrong = "length" Or wrong = "cut" Then Archive.Write(folder, wrong)
+        'Cut right after the table of contents, so that both .MON entries point past the end
+        If wrong = "cut" Then IO.File.WriteAllBytes(ccFile, IO.File.ReadAllBytes(ccFile).Take(2 + 4 * 8).ToArray())
         Dim before = If(IO.File.Exists(ccFile), IO.File.ReadAllBytes(ccFile), Nothing)
 
         Start(folder)
