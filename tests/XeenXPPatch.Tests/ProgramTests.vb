@@ -70,9 +70,9 @@ Public Class ProgramTests
     Public Sub WrongInputEndsInTheProgramsOwnMessage(ByVal wrong As String, ByVal message As String)
         If wrong = "text" Then IO.File.WriteAllText(ccFile, "This is not an archive." & vbLf)
         If wrong = "zero" Then IO.File.WriteAllBytes(ccFile, {0, 0, 1, 2, 3, 4, 5, 6, 7, 8, 9})
-        If wrong = "nomon" Or wrong = "length" Or wrong = "cut" Then Archive.Write(folder, wrong)
-        'Cut right after the table of contents, so that both .MON entries point past the end
-        If wrong = "cut" Then IO.File.WriteAllBytes(ccFile, IO.File.ReadAllBytes(ccFile).Take(2 + 4 * 8).ToArray())
+        If wrong = "nomon" Or wrong = "length" Then Archive.Write(folder, wrong)
+        'A whole archive cut right after its table of contents, so that both .MON entries point past the end
+        If wrong = "cut" Then Archive.Write(folder, "") : IO.File.WriteAllBytes(ccFile, IO.File.ReadAllBytes(ccFile).Take(2 + 4 * 8).ToArray())
         Dim before = If(IO.File.Exists(ccFile), IO.File.ReadAllBytes(ccFile), Nothing)
 
         Start(folder)
