@@ -24,10 +24,10 @@ Module Module1
         LogIt("", True)
         LogIt("Gathering .MON resources", True)
 
-        MONFiles(0).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._xeen.mon.original"))
-        MONFiles(1).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._xeen.mon.half"))
-        MONFiles(2).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._dark.mon.original"))
-        MONFiles(3).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._dark.mon.half"))
+        MONFiles(Constants.bCloudsOriginal).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._xeen.mon.original"))
+        MONFiles(Constants.bCloudsHalf).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._xeen.mon.half"))
+        MONFiles(Constants.bDarksideOriginal).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._dark.mon.original"))
+        MONFiles(Constants.bDarksideHalf).data = ReadResource(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("XeenXPPatch._dark.mon.half"))
 
         If Not VerifyResources() Then Exit Sub
 
@@ -87,14 +87,14 @@ Module Module1
             j = 0
             Console.WriteLine(vbTab & "XEEN.MON (half)")
             Do While j < MONFiles(Constants.bCloudsHalf).data.Length
-                CCData(MONTOCs(0).offset + j) = MONFiles(Constants.bCloudsHalf).data(j)
+                CCData(MONTOCs(Constants.bCloudsTOC).offset + j) = MONFiles(Constants.bCloudsHalf).data(j)
                 j += 1
             Loop
 
             j = 0
             Console.WriteLine(vbTab & "DARK.MON (half)")
             Do While j < MONFiles(Constants.bDarksideHalf).data.Length
-                CCData(MONTOCs(1).offset + j) = MONFiles(Constants.bDarksideHalf).data(j)
+                CCData(MONTOCs(Constants.bDarksideTOC).offset + j) = MONFiles(Constants.bDarksideHalf).data(j)
                 j += 1
             Loop
         End If
@@ -102,14 +102,14 @@ Module Module1
             j = 0
             Console.WriteLine(vbTab & "XEEN.MON (original)")
             Do While j < MONFiles(Constants.bCloudsOriginal).data.Length
-                CCData(MONTOCs(0).offset + j) = MONFiles(Constants.bCloudsOriginal).data(j)
+                CCData(MONTOCs(Constants.bCloudsTOC).offset + j) = MONFiles(Constants.bCloudsOriginal).data(j)
                 j += 1
             Loop
 
             j = 0
             Console.WriteLine(vbTab & "DARK.MON (original)")
             Do While j < MONFiles(Constants.bDarksideOriginal).data.Length
-                CCData(MONTOCs(1).offset + j) = MONFiles(Constants.bDarksideOriginal).data(j)
+                CCData(MONTOCs(Constants.bDarksideTOC).offset + j) = MONFiles(Constants.bDarksideOriginal).data(j)
                 j += 1
             Loop
         End If
@@ -194,16 +194,16 @@ Module Module1
 
     Private Function FindTOCs() As Boolean
         'Find our XeenTOC entries
-        MONTOCs(0) = XeenUtilities.LocateTOCEntry(TOC, &HC5D8) 'Xeen.mon
-        MONTOCs(1) = XeenUtilities.LocateTOCEntry(TOC, &H64A0) 'Dark.mon
+        MONTOCs(Constants.bCloudsTOC) = XeenUtilities.LocateTOCEntry(TOC, &HC5D8) 'Xeen.mon
+        MONTOCs(Constants.bDarksideTOC) = XeenUtilities.LocateTOCEntry(TOC, &H64A0) 'Dark.mon
 
         Dim f As Boolean = False
         'If IDs aren't found xeen.mon=50648 decimal dark.mon=25760 decimal
-        If MONTOCs(0).offset = Nothing Then
+        If MONTOCs(Constants.bCloudsTOC).offset = Nothing Then
             LogIt("ERROR: XEEN.MON 0xC5D8 [50648] not found in table of contents")
             f = True
         End If
-        If MONTOCs(1).offset = Nothing Then
+        If MONTOCs(Constants.bDarksideTOC).offset = Nothing Then
             LogIt("ERROR: DARK.MON 0x64A0 [25760] not found in table of contents")
             f = True
         End If
@@ -212,12 +212,12 @@ Module Module1
             Return False
         End If
 
-        If MONTOCs(0).length = MONFiles(0).data.Length Then
+        If MONTOCs(Constants.bCloudsTOC).length = MONFiles(Constants.bCloudsOriginal).data.Length Then
         Else
             LogIt("ERROR: XEEN.MON length is unexpected (not 5400) -- customized XEEN.MON?")
             f = True
         End If
-        If MONTOCs(1).length = MONFiles(2).data.Length Then
+        If MONTOCs(Constants.bDarksideTOC).length = MONFiles(Constants.bDarksideOriginal).data.Length Then
         Else
             LogIt("ERROR: DARK.MON length is unexpected (not 5700) -- customized DARK.MON?")
             f = True
@@ -226,7 +226,7 @@ Module Module1
             ErrorBox("Confused by file lengths -- correct DARK.CC file?")
             Return False
         End If
-        If MONTOCs(0).offset + MONTOCs(0).length > CCData.Length Or MONTOCs(1).offset + MONTOCs(1).length > CCData.Length Then
+        If MONTOCs(Constants.bCloudsTOC).offset + MONTOCs(Constants.bCloudsTOC).length > CCData.Length Or MONTOCs(Constants.bDarksideTOC).offset + MONTOCs(Constants.bDarksideTOC).length > CCData.Length Then
             ErrorBox("The .MON entries run past the end of the file -- corrupted file missing data?")
             Return False
         End If
