@@ -136,7 +136,6 @@ Module Module1
                             " Exit "}
         Dim selection As Integer = 0
         Dim key As ConsoleKeyInfo
-        Dim curTop As Integer
         Dim menuTop As Integer
 
         Console.CursorLeft = 0

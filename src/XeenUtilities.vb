@@ -117,7 +117,7 @@ binaryToVar:
         Dim j As Integer = 0
 
         Do While j < data.Length
-            Dim tmp As Integer = Convert.ToInt32(bitJumble_dec(data(j)))
+            Dim tmp As Integer = bitJumble_dec(data(j))
             tmp = tmp + cde
             'No value can be greater than 0xFF, cap it
             If tmp > &HFF Then tmp = tmp - &H100
