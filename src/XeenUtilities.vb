@@ -113,18 +113,18 @@ binaryToVar:
     ''' <param name="data"></param>
     ''' <remarks></remarks>
     Private Shared Sub DecryptTOC(ByRef data As Byte())
-        Dim cde As Integer = 172
+        Dim key As Integer = 172
         Dim j As Integer = 0
 
         Do While j < data.Length
             Dim tmp As Integer = bitJumble_dec(data(j))
-            tmp = tmp + cde
+            tmp = tmp + key
             'No value can be greater than 0xFF, cap it
             If tmp > &HFF Then tmp = tmp - &H100
 
-            cde += &H67
+            key += &H67
             'Again, no value can be greater than 0xFF, twos complement + 103 with cap
-            If cde > &HFF Then cde = cde - &H100
+            If key > &HFF Then key = key - &H100
 
             data(j) = Convert.ToByte(tmp)
             j += 1
@@ -134,13 +134,13 @@ binaryToVar:
     Public Shared Function UInt24(ByVal input As UInt32) As UInt32
         'tried to do this in binary, but sometimes inputs are over 0xFFFFFF so we are automatically doing that conversion
 
-        Dim cde As Integer = &H1F
+        Dim bit As Integer = &H1F
         Do
-            If input >= (2 ^ cde) Then
-                input = CUInt(input - (2 ^ cde))
+            If input >= (2 ^ bit) Then
+                input = CUInt(input - (2 ^ bit))
             End If
-            cde += -1
-        Loop While cde >= 24
+            bit += -1
+        Loop While bit >= 24
 
         Return input
     End Function
